@@ -85,6 +85,15 @@ Module mdlCommon
     End Sub
 
 
+    ''' <summary>
+    ''' Closes each open ProgressWindow of this application, the companion progress window.
+    ''' </summary>
+    Public Sub CloseGrepPrgWindow()
+        For Each oWindow As ProgressWindow In Application.Current.Windows.OfType(Of ProgressWindow)().ToList()
+            Call oWindow.Close()
+        Next
+    End Sub
+
     'ウェイトカーソルを解除する
     Public Sub RestoreCursor()
         '後ろで作業中-キャンセル
