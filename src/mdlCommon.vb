@@ -112,8 +112,7 @@ Module mdlCommon
 
     'スタートメニュー(AllUsers)のフォルダ名を返す
     Public Function GetStartMenuProgramFolder() As String
-        Return IO.Path.Combine(My.Computer.FileSystem.SpecialDirectories.AllUsersApplicationData,
-                               "Microsoft", "Windows", "Start Menu", "Programs")
+        Return Environment.GetFolderPath(Environment.SpecialFolder.CommonPrograms)
     End Function
 
     'スタートメニューに登録する(AllUsers)
@@ -133,8 +132,7 @@ Module mdlCommon
 
     'デスクトップに作成されるフォルダ名を返す(AllUsers)
     Public Function GetDesktopFolder() As String
-        Return IO.Path.Combine(My.Computer.FileSystem.SpecialDirectories.AllUsersApplicationData,
-                               "Microsoft", "Windows", "Desktop")
+        Return Environment.GetFolderPath(Environment.SpecialFolder.CommonDesktopDirectory)
     End Function
 
     'デスクトップにショートカットを作成する(AllUsers)
