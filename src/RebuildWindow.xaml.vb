@@ -43,10 +43,10 @@ Public Class RebuildWindow
             pv_oleCnMaster.ConnectionString = CreateMasterDBConnStr()
 
             sSQL = "SELECT DaimonNo FROM MainIndex WHERE NendoCode = " & "2019"
-            Using oldDA As OleDbDataAdapter = New OleDbDataAdapter(sSQL, pv_oleCnMaster)
+            Using oleDA As OleDbDataAdapter = New OleDbDataAdapter(sSQL, pv_oleCnMaster)
                 ' Fill opens and closes the connection itself. The Open call below keeps the
                 ' connection open for the worker's whole loop.
-                oldDA.Fill(pv_dsMainIndex)
+                oleDA.Fill(pv_dsMainIndex)
                 pv_nRecordCount = pv_dsMainIndex.Tables(0).Rows.Count
             End Using
             pv_oleCnMaster.Close()

@@ -138,17 +138,17 @@ Module mdlCommon
     'デスクトップにショートカットを作成する(AllUsers)
     Public Sub CreateDektopShortCut(ByVal strShortName As String, ByVal strItem As String,
                                     ByVal strWorkingDir As String)
-        Dim q As String
+        Dim sLinkPath As String
         Call My.Computer.FileSystem.WriteAllText(IO.Path.Combine(GetDesktopFolder(), strShortName & ".url"),
                          "[InternetShortcut]" & mdlCommon2.CHAR_CRLF &
                          "URL=file:///" & Replace(strItem, "\", "/"), False,
                          Encoding.GetEncoding("Shift_JIS"))
         ' The same short name is used for the desktop .url and .lnk and for the Start Menu .lnk,
         ' so ClearDesktopShortCut removes all three.
-        q = IO.Path.Combine(GetDesktopFolder(), strShortName & ".lnk")
-        Call mdlCommon2.CreateShortCut(q, strItem, strWorkingDir)
-        q = IO.Path.Combine(GetStartMenuProgramFolder(), strShortName & ".lnk")
-        Call mdlCommon2.CreateShortCut(q, strItem, strWorkingDir)
+        sLinkPath = IO.Path.Combine(GetDesktopFolder(), strShortName & ".lnk")
+        Call mdlCommon2.CreateShortCut(sLinkPath, strItem, strWorkingDir)
+        sLinkPath = IO.Path.Combine(GetStartMenuProgramFolder(), strShortName & ".lnk")
+        Call mdlCommon2.CreateShortCut(sLinkPath, strItem, strWorkingDir)
     End Sub
 
     'デスクトップからショートカットを削除する(AllUsers)

@@ -92,11 +92,11 @@ Partial Module mdlCommon2
     '最新試験日を更新する(フォームをまたがない場合はコモンダイアログに移す)
     Public Function UpdateTestDate(ByVal newTestDate As String) As Boolean
 
-        Dim sFilePath As String
-        sFilePath = CreateDBConnStr()
+        Dim sConnStr As String
+        sConnStr = CreateDBConnStr()
 
         Dim oleCn As OleDbConnection = New OleDbConnection
-        oleCn.ConnectionString = sFilePath
+        oleCn.ConnectionString = sConnStr
 
         Try
 
