@@ -79,7 +79,7 @@ Public Class RebuildWindow
                 backgroundWorker.CancelAsync()
             End If
 
-            If (pv_oleCnMaster.State <> 0) Then
+            If (pv_oleCnMaster.State <> ConnectionState.Closed) Then
                 pv_oleCnMaster.Close()
             End If
 
@@ -159,13 +159,13 @@ Public Class RebuildWindow
                 strDaimonNo = pv_dsMainIndex.Tables(0).Rows(nCount).Item("DaimonNo")
                 ' The comparison ignores case. Any setting other than Word uses the Ichitaro .JTD
                 ' paths.
-                If XamUserSettings.Instance.initDocApp.ToLower() = "Word".ToLower() Then
+                If XamUserSettings.Instance.initDocApp.ToLower() = "word" Then
                     ' The dataDir index is 2019 - 2000 = 19.
-                    sDocPath = Path.Combine(XamCommonSettings.Instance.dataDir(CDbl("2019") - 2000), "Word", strDaimonNo.Substring(0, 4), strDaimonNo & ".DOC")
-                    sAnsPath = Path.Combine(XamCommonSettings.Instance.dataDir(CDbl("2019") - 2000), "Word", strDaimonNo.Substring(0, 4), strDaimonNo & "a.DOC")
+                    sDocPath = Path.Combine(XamCommonSettings.Instance.dataDir(2019 - 2000), "Word", strDaimonNo.Substring(0, 4), strDaimonNo & ".DOC")
+                    sAnsPath = Path.Combine(XamCommonSettings.Instance.dataDir(2019 - 2000), "Word", strDaimonNo.Substring(0, 4), strDaimonNo & "a.DOC")
                 Else
-                    sDocPath = Path.Combine(XamCommonSettings.Instance.dataDir(CDbl("2019") - 2000), "Ichitaro", strDaimonNo.Substring(0, 4), strDaimonNo & ".JTD")
-                    sAnsPath = Path.Combine(XamCommonSettings.Instance.dataDir(CDbl("2019") - 2000), "Ichitaro", strDaimonNo.Substring(0, 4), strDaimonNo & "a.JTD")
+                    sDocPath = Path.Combine(XamCommonSettings.Instance.dataDir(2019 - 2000), "Ichitaro", strDaimonNo.Substring(0, 4), strDaimonNo & ".JTD")
+                    sAnsPath = Path.Combine(XamCommonSettings.Instance.dataDir(2019 - 2000), "Ichitaro", strDaimonNo.Substring(0, 4), strDaimonNo & "a.JTD")
                 End If
 
                 ' The Booleans are concatenated as the text True or False, which Access SQL reads
@@ -182,7 +182,7 @@ Public Class RebuildWindow
                 End Using
 
             Catch ex As Exception
-                If (pv_oleCnMaster.State <> 0) Then
+                If (pv_oleCnMaster.State <> ConnectionState.Closed) Then
                     pv_oleCnMaster.Close()
                 End If
 
@@ -226,7 +226,7 @@ Public Class RebuildWindow
             CopyMDB_MasterToUser(False)
 
         Catch ex As Exception
-            If (pv_oleCnMaster.State <> 0) Then
+            If (pv_oleCnMaster.State <> ConnectionState.Closed) Then
                 pv_oleCnMaster.Close()
             End If
 

@@ -133,15 +133,11 @@ Partial Module mdlCommon2
         Dim oleCmdUPDATE As OleDbCommand
 
 
-        Dim sSetTitle As String
-        sSetTitle = newTestDate
-
-
         '問題掲載   --- PrjQuestionKeisai
-        Call Conv_PrjQuestionKeisai(oleCmdUPDATE, oleCn, sSetTitle)
+        Call Conv_PrjQuestionKeisai(oleCmdUPDATE, oleCn, newTestDate)
 
         '解答掲載   --- PrjAnswerKeisai
-        Call Conv_PrjAnswerKeisai(oleCmdUPDATE, oleCn, sSetTitle)
+        Call Conv_PrjAnswerKeisai(oleCmdUPDATE, oleCn, newTestDate)
 
 
     End Sub
